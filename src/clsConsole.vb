@@ -106,16 +106,11 @@ Public Class clsConsole
         End If
     End Function
     Private Sub ParsePacket(ByVal b() As Byte)
-        Dim strData(0) As String
-        ReDim strData(Data_Fields.Length - 1)
-        Dim ubtData As Integer = -&HFF
-        ubtData = strData.Length - 1
-        If ubtData <> -&HFF Then
-            Dim i As Integer
-            For i = 0 To ubtData
-                strData(i) = New String("")   'initialize so we don't put in nothing and error out
-            Next i
-        End If
+        Dim strData(Data_Fields.Length - 1) As String
+        Dim i As Integer
+        For i = 0 To strData.Length - 1
+            strData(i) = ""   'initialize so we don't put in nothing and error out
+        Next i
         Dim iPacketType As Byte = b(1)
         Select Case iPacketType
             Case Asc("W"), Asc("w")
