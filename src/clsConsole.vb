@@ -158,8 +158,8 @@ Public Class clsConsole
                 ' A length of 11 puts the ETX at index 10 or later, so b(2) to b(7) exist.
                 If b.Length < 11 Then Exit Sub 'not enough data to have made it here (excluding STX and ETX)
                 Try    'Game Clock, Period
-                    ' A space followed by a zero blanks the leading minute digit. For example, "
-                    ' 0" and "45" become "  :45", which Trim turns into ":45".
+                    ' A space followed by a zero blanks the leading minute digit. For example,
+                    ' " 0" and "45" become "  :45", which Trim turns into ":45".
                     If b(2) = 32 And b(3) = 48 Then
                         b(3) = 32
                     End If
